@@ -13,6 +13,8 @@ Public Class Installer
     Public ReadOnly TempFolder As String
     Public Output As String
     Public Exited As Boolean
+    ''' <summary>Exit code, standard output and standard error, for the messages of failed checks.</summary>
+    Public Report As String
 
     Public Sub New()
         Dim folder = Path.Combine(Path.GetTempPath(), Path.GetRandomFileName())
@@ -41,36 +43,42 @@ Public Class Installer
             Directory.CreateDirectory(Path.Combine(dir, "installroot"))
             File.WriteAllText(Path.Combine(dir, "installroot", "values.xml"),
                 $"<values><value name=""Path"" type=""string"">{installPath}</value></values>")
-            Process.Start("ln", $"-s installroot ""{Path.Combine(dir, "InstallRoot")}""").WaitForExit()
+            Execute("ln", $"-s installroot ""{Path.Combine(dir, "InstallRoot")}""")
         End If
     End Sub
 
     ''' <summary>Runs the program; pressOk answers its dialog with OK once it shows.</summary>
     Public Sub Run(Optional pressOk As Boolean = False)
         Dim start As New ProcessStartInfo(Path.Combine(Root, "stubs", "start")) With {
-            .UseShellExecute = False, .RedirectStandardOutput = True}
+            .UseShellExecute = False, .RedirectStandardOutput = True, .RedirectStandardError = True}
         start.EnvironmentVariables("MONO_REGISTRY_PATH") = Registry
         start.EnvironmentVariables("TMPDIR") = TempFolder
         Using program = Process.Start(start)
             Dim reading = program.StandardOutput.ReadToEndAsync()
+            Dim errors = program.StandardError.ReadToEndAsync()
             If pressOk Then
                 Dim window = ""
                 For i = 1 To 300
-                    window = Xdotool("search --name ""SendGuard For Outlook""")
+                    window = Execute("xdotool", "search --name ""SendGuard For Outlook""")
                     If window <> "" Then Exit For
                     Threading.Thread.Sleep(200)
                 Next
-                Xdotool($"windowfocus --sync {window} key --window {window} Return")
+                ' A key sent before the dialog takes focus is lost, so OK is pressed until the program exits.
+                For i = 1 To 30
+                    Execute("xdotool", $"windowfocus --sync {window} key --window {window} Return")
+                    If program.WaitForExit(2000) Then Exit For
+                Next
             End If
             Exited = program.WaitForExit(60000)
             If Not Exited Then program.Kill()
-            reading.Wait(10000)
+            Task.WaitAll({reading, errors}, 10000)
             Output = reading.Result
+            Report = $"exited: {Exited}, exit code: {If(Exited, program.ExitCode, -1)}{vbLf}{Output}{errors.Result}"
         End Using
     End Sub
 
-    Private Shared Function Xdotool(arguments As String) As String
-        Using tool = Process.Start(New ProcessStartInfo("xdotool", arguments) With {
+    Private Shared Function Execute(fileName As String, arguments As String) As String
+        Using tool = Process.Start(New ProcessStartInfo(fileName, arguments) With {
                 .UseShellExecute = False, .RedirectStandardOutput = True})
             Dim text = tool.StandardOutput.ReadToEnd().Trim()
             tool.WaitForExit()
@@ -81,7 +89,7 @@ Public Class Installer
     ''' <summary>Checks that the package landed in the temp folder with its resource's bytes and went to msiexec.</summary>
     Public Sub AssertInstalled(packageName As String)
         Dim package = Path.Combine(TempFolder, packageName)
-        Assert.True(Exited)
+        Assert.True(Exited AndAlso File.Exists(package), Report)
         Assert.Equal(File.ReadAllBytes(Path.Combine(Root, "src", "Resources", packageName)), File.ReadAllBytes(package))
         Assert.StartsWith($"msiexec: /i {package} size=", Output)
     End Sub

@@ -24,7 +24,7 @@ Public Class JobTests
         Dim installer As New Installer()
         installer.AddOutlook(x64Outlook, Convert.ToBase64String({1, 2}), "C:\Office16\", "bytearray")
         installer.Run(pressOk:=True)
-        Assert.True(installer.Exited)
+        Assert.True(installer.Exited, installer.Report)
         Assert.Equal("browser: https://www.vendor-downloads.example/sr/sg/installer.asp", installer.Output.Trim())
         Assert.Empty(Directory.GetFiles(installer.TempFolder, "*.msi"))
     End Sub
