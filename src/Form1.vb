@@ -188,6 +188,10 @@ Class Form1
                         str2016Path86 = GetOutlookInstallPath(KeyBitness2016x86)
                     End If
                 End If
+                'The values are read, so the version keys can be closed
+                For Each KeyOutlook As RegistryKey In {KeyBitness2010x64, KeyBitness2013x64, KeyBitness2016x64, KeyBitness2010x86, KeyBitness2013x86, KeyBitness2016x86}
+                    If KeyOutlook IsNot Nothing Then KeyOutlook.Close()
+                Next
 
 
                 'Before we create a structure let us first check if we are able to find outlook at the default location
@@ -272,7 +276,9 @@ Class Form1
             ' the same as empty.
             For Each subkey As String In BITNESS.GetSubKeyNames
                 If subkey = "InstallRoot" Then
-                    strInstallPath = BITNESS.OpenSubKey(subkey, False).GetValue("Path")
+                    Using InstallRoot As RegistryKey = BITNESS.OpenSubKey(subkey, False)
+                        strInstallPath = InstallRoot.GetValue("Path")
+                    End Using
                 End If
             Next
             Return strInstallPath
