@@ -24,10 +24,8 @@ Class Form1
             ' WriteAllBytes overwrites any package left there by an earlier run.
             Dim TempFilePath As String = TempDirectory + "SendGuard_x86.msi"
             Dim TempFilePath_x64 As String = TempDirectory & "SendGuard_x64.msi"
-            Dim bits = Nothing
             If IsOutlook32Bit() Then
-                bits = My.Resources.SendGuard_x86
-                File.WriteAllBytes(TempFilePath, bits)
+                File.WriteAllBytes(TempFilePath, My.Resources.SendGuard_x86)
                 'Start the installation - Despite parameters used, the installer will still call up the Windows Installer
                 WcProcess.StartInfo.FileName = "msiexec"
                 WcProcess.StartInfo.Arguments = "/i " & AddQuotes(TempFilePath)
@@ -35,8 +33,7 @@ Class Form1
                 ' keeps running on its own.
                 WcProcess.Start()
             Else
-                bits = My.Resources.SendGuard_x64
-                File.WriteAllBytes(TempFilePath_x64, bits)
+                File.WriteAllBytes(TempFilePath_x64, My.Resources.SendGuard_x64)
                 'Start the installation - Despite parameters used, the installer will still call up the Windows Installer
                 WcProcess.StartInfo.FileName = "msiexec"
                 WcProcess.StartInfo.Arguments = "/i " & AddQuotes(TempFilePath_x64)
@@ -76,7 +73,6 @@ Class Form1
 
     Public Function IsOutlook32Bit() As Boolean
         Try
-            Dim blnOutlook32 As Boolean = False
             'First check if the OS is 32 bit. Then MsOutlook is obviously 32 bit!
             If Environment.Is64BitOperatingSystem = False Then
                 ' A 32-bit OS can only run 32-bit Outlook, so the registry is not consulted.
@@ -258,8 +254,7 @@ Class Form1
                     End If
                 Next
                 'If control reaches here it means there is no MS Outlook Installed
-                blnOutlook32 = True
-                Return blnOutlook32
+                Return True
 
             End If
         Catch ex As Exception
