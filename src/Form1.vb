@@ -15,7 +15,7 @@ Class Form1
 
     Private Sub Form1_Load(sender As Object, e As EventArgs) Handles MyBase.Load
         Try
-            Dim WcProcess As New System.Diagnostics.Process
+            Dim InstallerProcess As New System.Diagnostics.Process
 
 
             'Add File to Temp Folder
@@ -27,17 +27,17 @@ Class Form1
             If IsOutlook32Bit() Then
                 File.WriteAllBytes(TempFilePath, My.Resources.SendGuard_x86)
                 'Start the installation - Despite parameters used, the installer will still call up the Windows Installer
-                WcProcess.StartInfo.FileName = "msiexec"
-                WcProcess.StartInfo.Arguments = "/i " & AddQuotes(TempFilePath)
+                InstallerProcess.StartInfo.FileName = "msiexec"
+                InstallerProcess.StartInfo.Arguments = "/i " & AddQuotes(TempFilePath)
                 ' Start does not wait for msiexec. The form closes right after, and the installer
                 ' keeps running on its own.
-                WcProcess.Start()
+                InstallerProcess.Start()
             Else
                 File.WriteAllBytes(TempFilePath_x64, My.Resources.SendGuard_x64)
                 'Start the installation - Despite parameters used, the installer will still call up the Windows Installer
-                WcProcess.StartInfo.FileName = "msiexec"
-                WcProcess.StartInfo.Arguments = "/i " & AddQuotes(TempFilePath_x64)
-                WcProcess.Start()
+                InstallerProcess.StartInfo.FileName = "msiexec"
+                InstallerProcess.StartInfo.Arguments = "/i " & AddQuotes(TempFilePath_x64)
+                InstallerProcess.Start()
             End If
 
         Catch Excep As Exception
@@ -239,14 +239,14 @@ Class Form1
                 End If
 
                 'Begin analysis of Bitness - Run through the List of Bitness and check if outlook is installed
-                For Each _blnStruc As OutlookBitness In olbList
-                    If String.IsNullOrEmpty(_blnStruc.strOutlookInstallPath) = False Then
+                For Each olbEntry As OutlookBitness In olbList
+                    If String.IsNullOrEmpty(olbEntry.strOutlookInstallPath) = False Then
                         ' The first listed entry with an install path decides the result. The
                         ' order of the adds above is therefore the priority: the three Wow6432Node
                         ' keys, then the three plain keys, each from 14.0 to 16.0. Only an exact,
                         ' case-sensitive "x64" selects the 64-bit package. Any other Bitness text
                         ' gives True.
-                        If _blnStruc.strBitness = "x64" Then
+                        If olbEntry.strBitness = "x64" Then
                             Return False
                         Else
                             Return True
@@ -263,15 +263,15 @@ Class Form1
         End Try
     End Function
 
-    Private Function GetOutlookInstallPath(ByVal BITNESS As RegistryKey) As String
+    Private Function GetOutlookInstallPath(ByVal KeyOutlook As RegistryKey) As String
         Dim strInstallPath As String = String.Empty
         Try
             ' The subkey name must equal "InstallRoot" exactly. Without that subkey this returns
             ' an empty string. Without a Path value it returns Nothing, which the callers treat
             ' the same as empty.
-            For Each subkey As String In BITNESS.GetSubKeyNames
+            For Each subkey As String In KeyOutlook.GetSubKeyNames
                 If subkey = "InstallRoot" Then
-                    Using InstallRoot As RegistryKey = BITNESS.OpenSubKey(subkey, False)
+                    Using InstallRoot As RegistryKey = KeyOutlook.OpenSubKey(subkey, False)
                         strInstallPath = InstallRoot.GetValue("Path")
                     End Using
                 End If
